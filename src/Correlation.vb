@@ -93,7 +93,7 @@ Public Class Correlation
             ' 103.7.
             allwoableback = 0.85 * CriticalRuptureStress / (R / (2 * W) - 0.4) / 14.5037626
 
-            If (allwoableback > ST) Then
+            If (allwoableback + AtmosphericPressure > ST) Then
                 Return ST
             End If
 
@@ -1521,7 +1521,7 @@ Public Class Correlation
                                     S2 = (D(7) - D(9)) / (D(8) - D(10))
                                 End If
                                 SDIFF = Math.Abs(S2 - S1)
-                                SSUM = Math.Abs(S1 + Math.Abs(S2))
+                                SSUM = Math.Abs(S1) + Math.Abs(S2)
                                 ' Secant slopes of opposite sign mean the function turns
                                 ' between the points; IB10P = 1 marks it as non-monotonic.
                                 If S1 * S2 <= 0 Then

@@ -39,7 +39,9 @@ Public Class CorrelationTests
         ' 100 mm pipe, 5 mm wall, 20 °C: stress 18750 psi gives 0.85 × 18750 / 10.6 / 14.5037626
         ' bar above atmosphere.
         Assert.Equal(104.678358, Correlation.AllowableBackpressure(2, 200, 1, 0, True, 0, 100, 5, 20, Atm), 5)
-        ' A limit above the valve's own ST gives ST; no wall gives ST.
+        ' A limit above the valve's own ST gives ST, also when only the atmosphere lifts it
+        ' above; no wall gives ST.
+        Assert.Equal(104, Correlation.AllowableBackpressure(2, 104, 1, 0, True, 0, 100, 5, 20, Atm), 9)
         Assert.Equal(4 + Atm, Correlation.AllowableBackpressure(0, 11.013, 1, 0, True, 0, 100, 5, 20, Atm), 9)
         Assert.Equal(200, Correlation.AllowableBackpressure(2, 200, 1, 0, True, 0, 100, 0, 20, Atm), 9)
         ' At 700 °C the stress fit of material 0 is negative: no backpressure allowed.
