@@ -147,7 +147,7 @@ Public Class Correlation
     Public Shared Function KshCalc(ByVal Temp As Double, ByVal Pres As Double) As Double
 
         Dim T(9), P(27), K(27, 9), Slope As Double
-        Dim I, J, I1, I2, J1, J2 As Integer
+        Dim I As Integer
 
         T(0) = 300
         T(1) = 400
@@ -1185,7 +1185,6 @@ Public Class Correlation
 
         Dim N As Integer
         Dim D(15) As Double
-        Dim Residual As Double
         Dim MaxIter As Integer = 100
 
         ' D(0) is unused; Root2N reads indices 1 to 15. Yset is 0, so the search solves F(X) =
