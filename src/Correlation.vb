@@ -19,32 +19,32 @@ Public Class Correlation
         ' atmosphere 1.013 and one valve gives gauge 10, overpressure 1 and a result of
         ' 12.013.
         Dim OP As Double
-        Dim [OR] As Double
+        Dim GaugeSetP As Double
 
-        [OR] = SetP - AtmosphericPressure
+        GaugeSetP = SetP - AtmosphericPressure
 
         If Contingency = 0 Then
-            If Valves = 1 And [OR] < 2.068 Then
+            If Valves = 1 And GaugeSetP < 2.068 Then
                 ' The fixed overpressure equals 10% at the threshold (0.1 × 2.068 = 0.2068),
                 ' so the result is continuous there. The multi-valve floor of 0.2757 likewise
                 ' about matches 16% of 1.724.
                 OP = 0.2068
 
-            ElseIf Valves = 1 And [OR] >= 2.068 Then
-                OP = 0.1 * [OR]
+            ElseIf Valves = 1 And GaugeSetP >= 2.068 Then
+                OP = 0.1 * GaugeSetP
 
-            ElseIf Valves > 1 And [OR] < 1.724 Then
+            ElseIf Valves > 1 And GaugeSetP < 1.724 Then
                 OP = 0.2757
 
             Else
-                OP = 0.16 * [OR]
+                OP = 0.16 * GaugeSetP
             End If
 
         Else
-            OP = 0.21 * [OR]
+            OP = 0.21 * GaugeSetP
         End If
 
-        RelievingPressure = [OR] + OP + AtmosphericPressure
+        RelievingPressure = GaugeSetP + OP + AtmosphericPressure
 
     End Function
 
@@ -55,20 +55,20 @@ Public Class Correlation
     ''' is set and wall is positive, a limit from the pipe wall is applied instead.
     ''' </summary>
     Public Shared Function AllowableBackpressure(ByVal ValveType As Integer, ByVal SetP As Double, ByVal ValveCount As Integer, ByVal Contingency As Integer, ByVal DoPipe As Boolean, ByVal Material As Integer, ByVal Diameter As Double, ByVal wall As Double, ByVal Temp As Double, ByVal AtmosphericPressure As Double) As Double
-        Dim [OR] As Double
+        Dim GaugeSetP As Double
         Dim ST As Double
-        Dim R As Double
+        Dim OutsideDiameter As Double
         Dim W As Double
         Dim CriticalRuptureStress As Double
-        Dim allwoableback As Double
+        Dim PipeLimit As Double
 
 
-        [OR] = SetP - AtmosphericPressure
+        GaugeSetP = SetP - AtmosphericPressure
 
         If ValveType = 0 Then
-            ST = (0.4) * [OR] + AtmosphericPressure
+            ST = (0.4) * GaugeSetP + AtmosphericPressure
         ElseIf ValveType = 1 Then
-            ST = (0.1) * [OR] + AtmosphericPressure
+            ST = (0.1) * GaugeSetP + AtmosphericPressure
         ElseIf ValveType = 2 Then
             ST = SetP
         Else
@@ -85,19 +85,19 @@ Public Class Correlation
                 Return AtmosphericPressure
             End If
 
-            ' Converts millimetres to inches; R is Diameter plus both walls.
-            R = (Diameter + 2 * wall) * 0.03937
+            ' Converts millimetres to inches; OutsideDiameter is Diameter plus both walls.
+            OutsideDiameter = (Diameter + 2 * wall) * 0.03937
             W = wall * 0.03937
             ' Turns stress into pressure and converts psi to bar. Example: Diameter 100, wall
-            ' 5 and stress 18750 give R / (2W) = 11.0 and 0.85 × 18750 / 10.6 / 14.504 ≈
-            ' 103.7.
-            allwoableback = 0.85 * CriticalRuptureStress / (R / (2 * W) - 0.4) / 14.5037626
+            ' 5 and stress 18750 give OutsideDiameter / (2W) = 11.0 and 0.85 × 18750 / 10.6 /
+            ' 14.504 ≈ 103.7.
+            PipeLimit = 0.85 * CriticalRuptureStress / (OutsideDiameter / (2 * W) - 0.4) / 14.5037626
 
-            If (allwoableback + AtmosphericPressure > ST) Then
+            If (PipeLimit + AtmosphericPressure > ST) Then
                 Return ST
             End If
 
-            Return allwoableback + AtmosphericPressure
+            Return PipeLimit + AtmosphericPressure
         Else
             Return ST
         End If
