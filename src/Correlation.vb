@@ -146,7 +146,7 @@ Public Class Correlation
     ''' </summary>
     Public Shared Function KshCalc(ByVal Temp As Double, ByVal Pres As Double) As Double
 
-        Dim T(9), P(27), K(27, 9), Slope As Double
+        Dim T(9), P(27), K(27, 9), CellArea As Double
         Dim I As Integer
 
         T(0) = 300
@@ -530,16 +530,16 @@ Public Class Correlation
 
         If pLow <> 999 And pHigh <> 999 And tLow <> 999 And tHigh <> 999 Then
 
-            ' Slope is the cell area. Example: Temp 350 and Pres 15 give the cell 300–400 by
+            ' CellArea is in P × T units. Example: Temp 350 and Pres 15 give the cell 300–400 by
             ' 15–20 with area 500, and a result of 0.5 × 1 + 0.5 × 0.98 = 0.99.
-            Slope = (P(pHigh) - P(pLow)) * (T(tHigh) - T(tLow))
+            CellArea = (P(pHigh) - P(pLow)) * (T(tHigh) - T(tLow))
 
             KshCalc = 0
 
-            KshCalc = (KshCalc + (((P(pHigh) - Pres) * (T(tHigh) - Temp)) * K(pLow, tLow)) / Slope)
-            KshCalc = (KshCalc + (((Pres - P(pLow)) * (T(tHigh) - Temp)) * K(pHigh, tLow)) / Slope)
-            KshCalc = (KshCalc + (((P(pHigh) - Pres) * (Temp - T(tLow))) * K(pLow, tHigh)) / Slope)
-            KshCalc = (KshCalc + (((Pres - P(pLow)) * (Temp - T(tLow))) * K(pHigh, tHigh)) / Slope)
+            KshCalc = (KshCalc + (((P(pHigh) - Pres) * (T(tHigh) - Temp)) * K(pLow, tLow)) / CellArea)
+            KshCalc = (KshCalc + (((Pres - P(pLow)) * (T(tHigh) - Temp)) * K(pHigh, tLow)) / CellArea)
+            KshCalc = (KshCalc + (((P(pHigh) - Pres) * (Temp - T(tLow))) * K(pLow, tHigh)) / CellArea)
+            KshCalc = (KshCalc + (((Pres - P(pLow)) * (Temp - T(tLow))) * K(pHigh, tHigh)) / CellArea)
 
         Else
 
@@ -723,7 +723,7 @@ Public Class Correlation
     ''' </summary>
     Public Shared Function CriticalPressureRatio(ByVal Omega As Double) As Double
 
-        Dim F As Double, DF As Double, Etac As Double, EtackH As Double, I As Integer
+        Dim F As Double, DF As Double, Etac As Double, EtacNext As Double, I As Integer
         Dim MaxIterations As Integer, ToleranceReached As Boolean
         Etac = 0.6
         ToleranceReached = False
@@ -731,16 +731,16 @@ Public Class Correlation
         For I = 1 To MaxIterations
             F = Etac ^ 2 + (Omega ^ 2 - 2 * Omega) * (1 - Etac) ^ 2 + 2 * Omega ^ 2 * Math.Log(Etac) + 2 * Omega ^ 2 * (1 - Etac)
             DF = 2 * Etac * (1 + Omega ^ 2 - 2 * Omega) + (4 * Omega - 4 * Omega ^ 2) + 2 * Omega ^ 2 / Etac
-            EtackH = Etac - F / DF
-            If Math.Abs(EtackH - Etac) < 0.0001 Then
+            EtacNext = Etac - F / DF
+            If Math.Abs(EtacNext - Etac) < 0.0001 Then
                 ToleranceReached = True
                 Exit For
             Else
-                Etac = EtackH
+                Etac = EtacNext
             End If
         Next
         If ToleranceReached Then
-            Return EtackH
+            Return EtacNext
         Else
             Return empty
         End If
