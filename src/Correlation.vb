@@ -1103,19 +1103,19 @@ Public Class Correlation
     ''' </summary>
     Public Shared Function Height(d As Double, Area As Double) As Double
 
-        'Calculate the height of a rectangle cross section given the diameter and the cross sectional area
+        'Calculate the height of liquid in a circular cross section given the diameter and the cross sectional area
 
         Dim Perc As Double
         Perc = 0.00000000001
         Dim r As Double
         r = d / 2
-        Dim A As Double
-        A = empty
+        Dim Result As Double
+        Result = empty
 
-        If System.Math.Abs(Area) <= (Perc * Math.PI * r ^ 2) Then
-            A = 0
-        ElseIf System.Math.Abs(Area - (Math.PI * r ^ 2)) <= (Perc * Math.PI * r ^ 2) Then
-            A = d
+        If Math.Abs(Area) <= (Perc * Math.PI * r ^ 2) Then
+            Result = 0
+        ElseIf Math.Abs(Area - (Math.PI * r ^ 2)) <= (Perc * Math.PI * r ^ 2) Then
+            Result = d
         Else
             Dim HLower As Double = 0
 
@@ -1153,10 +1153,10 @@ Public Class Correlation
                 End If
             Next
 
-            If ToleranceReached Then A = h
+            If ToleranceReached Then Result = h
         End If
 
-        Return A
+        Return Result
 
     End Function
 
