@@ -761,16 +761,13 @@ Public Class Correlation
 
     Public Shared Function EtaCritical(w As Double, etas As Double) As Double
 
-        Dim I As Double
         Dim B As Double
 
         B = 2 * w / (2 * w - 1)
 
-        I = 1 / B
-
         Dim S As Double
 
-        S = Math.Sqrt(1 - (I / etas))
+        S = Math.Sqrt(1 - (1 / B / etas))
 
         Return Math.Min(etas * B * (1 - S), etas)
 
@@ -782,11 +779,10 @@ Public Class Correlation
     ''' enth below the flashed enthalpy gives NaN.
     ''' </summary>
     Public Shared Function HemMassFlux(ByRef ppkg As IPhysicalPropertyPackage, ByRef strm As IFlowStream, ByVal Pres As Double, ByVal Entr As Double, ByVal enth As Double) As Double
-        Dim h_minus, h_plus As Double
+        Dim h_minus As Double
         ppkg.FlashStream(strm, FlashType.PS, Pres, Entr)
         h_minus = strm.GetPhaseByID(PhaseId.MIXED).Enthalpy.Value
-        h_plus = enth
-        HemMassFlux = -strm.GetPhaseByID(PhaseId.MIXED).Density.Value * Math.Sqrt(2 * (h_plus - h_minus))
+        HemMassFlux = -strm.GetPhaseByID(PhaseId.MIXED).Density.Value * Math.Sqrt(2 * (enth - h_minus))
     End Function
 
     ''' <summary>
