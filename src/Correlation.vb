@@ -794,7 +794,6 @@ Public Class Correlation
         Dim c, d, e, fu, fv, fw, fx, m, tol, tol1 As Double
         Dim p, q, r, u, v, x, w As Double
 
-        v = 0.0
         e = 0.0
 
         'Golden section ratio.
@@ -1503,7 +1502,6 @@ Public Class Correlation
                                 'Three points are available: estimate the slopes by secants.
                                 Slope2 = (D(9) - D(7)) / (D(10) - D(8))
                                 SignA = FtnSign(1.0, D(8) - XPREG)
-                                FtnSign(1.0, D(10) - XPREG)
                                 SignB = FtnSign(1.0, D(10) - D(8))
                                 If SignA = SignB Then
                                     S1 = (D(7) - YDIFF) / (D(8) - XPREG)
