@@ -841,7 +841,7 @@ Public Class Correlation
             'A parabolic interpolation step.
             If (Math.Abs(p) >= Math.Abs(0.5 * q * r) Or p <= q * (a - w) Or p >= q * (b - w)) Then
                 'The above conditions determine
-                'the acceptibility of the parabolic fit.
+                'the acceptability of the parabolic fit.
                 'Take the golden section step into the
                 'larger of the two subintervals.
                 If w >= m Then
@@ -855,7 +855,7 @@ Public Class Correlation
                 'Take the parabolic interpolation step.
                 d = p / q
                 u = w + d
-                'Do not tolerate points that are too cloase to the endpoints.
+                'Do not tolerate points that are too close to the endpoints.
                 If (u - a < tol1 Or b - u < tol1) Then
                     d = Math.Sign(m - w) * tol
                 End If
@@ -905,11 +905,11 @@ Public Class Correlation
     End Function
 
     Public Shared Function EtagFunction(etag As Double, Etaa As Double, Omega As Double, Alpha0 As Double, k As Double, yg0 As Double) As Double
-        'etag is the independent variable whose root will we look for
+        'etag is the independent variable whose root we look for
         'Etaa should be set to 1 for sizing calculations
         'The other variables are calculated in the main sizing
-        'Some comments on that equnation: I don't know exactly what k^0 (it may just be k) is, so I will assume Alpha~Alpha0/k.  This
-        'seems consistent if k is set to 1, and the reference claims this correltion is equivalent to CPR in that case.
+        'Some comments on that equation: I don't know exactly what k^0 (it may just be k) is, so I will assume Alpha~Alpha0/k.  This
+        'seems consistent if k is set to 1, and the reference claims this correlation is equivalent to CPR in that case.
         Dim yg As Double
         yg = Etaa - yg0 * etag / (1 - yg0)
         EtagFunction = Alpha0 / k * (1 / etag - 1) - Omega * (1 / yg - 1)
