@@ -1578,7 +1578,7 @@ Public Class Correlation
                                             XSPAN = D(12) - XPREG
                                             If SAVE * XSPAN <= 0 And ROOT2 * XSPAN <= 0 Then GoTo Bisect
                                             If SAVE * XSPAN > 0 And SAVE * (XPREG + SAVE - D(12)) < 0 Then
-                                                SAVE = SAVE
+                                                ' The smaller root lands inside the bracket: SAVE stands.
                                             ElseIf ROOT2 * XSPAN > 0 And ROOT2 * (XPREG + ROOT2 - D(12)) < 0 Then
                                                 SAVE = ROOT2
                                             Else
