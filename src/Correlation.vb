@@ -1260,7 +1260,7 @@ Public Class Correlation
         Static EPS As Double = 0
 
         Dim ABSSTP As Boolean
-        Dim I10EQ As Integer
+        Dim Slot As Integer
 
         Dim XUP As Double, XLOW As Double, XDIFF As Double
         Dim Slope As Double, SOLD As Double, SNEW As Double
@@ -1317,11 +1317,11 @@ Public Class Correlation
         ' point.
         If ITER <= 2 Or D(7) = 0 Then
             'Initialize variables for start of new root search with Root2n
-            For I10EQ = 7 To 15 Step 2
+            For Slot = 7 To 15 Step 2
                 ' Only the odd slots 7 to 15 are zeroed. The even slots hold X values that are
                 ' read only when their paired residual slot is nonzero, so stale values left
                 ' there are not used.
-                D(I10EQ) = 0
+                D(Slot) = 0
             Next
 
             'IB10P = bounds test type
