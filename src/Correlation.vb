@@ -530,8 +530,8 @@ Public Class Correlation
 
         If pLow <> 999 And pHigh <> 999 And tLow <> 999 And tHigh <> 999 Then
 
-            ' CellArea is the cell's P × T area. Example: Temp 350 and Pres 15 give the cell 300–400 by
-            ' 15–20 with area 500, and a result of 0.5 × 1 + 0.5 × 0.98 = 0.99.
+            ' CellArea is the cell's P × T area. Example: Temp 350 and Pres 15 give the cell
+            ' 300–400 by 15–20 with area 500, and a result of 0.5 × 1 + 0.5 × 0.98 = 0.99.
             CellArea = (P(pHigh) - P(pLow)) * (T(tHigh) - T(tLow))
 
             KshCalc = 0
